@@ -46,8 +46,8 @@ Public Class DataBaseOperations
 #Region "Main functions"
 
     Private Function GetSelectConnectionString() As String
-        ' Network Library=dbmssocn forces TCP/IP. Connect Timeout is in seconds.
-        Dim conString As String = "Server={0};database={1};Network Library=dbmssocn;User ID={2};Password={3};Connect Timeout=60;"
+        ' The tcp: prefix on the server forces TCP/IP. Connect Timeout is in seconds.
+        Dim conString As String = "Server=tcp:{0};database={1};User ID={2};Password={3};Connect Timeout=60;"
         Return String.Format(conString, _server, _db, _uid, _pwd)
     End Function
 

@@ -524,9 +524,8 @@ Public Class Batch
             items.Add(Tuple.Create(column, objectName, If(Accept("AS"), ReadIdent(), If(objectName, "", column))))
         Loop While Accept(",")
         Expect("FROM")
-        Dim view As String = "sys"
-        If Not Accept("sys") OrElse Not Accept(".") Then view = ""
-        view &= "." & ReadIdent()
+        Dim view As String = ReadIdent()
+        If Accept(".") Then view &= "." & ReadIdent()
         Return Function()
                    Dim source As DataTable = CatalogView(view)
                    Dim result As New DataTable

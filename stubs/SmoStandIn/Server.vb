@@ -98,7 +98,7 @@ Namespace Microsoft.SqlServer.Management.Smo
             MyBase.New("Database", name)
             Parent = server
             Database = Me
-            Tables = New SmoCollection(Of Table)(Function() From n In Named("U", "") Select New Table(Me, n))
+            Tables = New SmoCollection(Of Table)(Function() From n In Named("", "U") Select New Table(Me, n))
             StoredProcedures = Texts("StoredProcedure", "", "P")
             Views = Texts("View", "", "V")
             UserDefinedFunctions = Texts("UserDefinedFunction", "", "FN", "IF", "TF")
@@ -117,15 +117,15 @@ Namespace Microsoft.SqlServer.Management.Smo
         End Function
 
         ''' <summary>The names of the objects of those types whose parent is parentName.</summary>
-        Friend Function Named(ByVal types As String, ByVal parentName As String) As IEnumerable(Of String)
+        Friend Function Named(ByVal parentName As String, ParamArray types() As String) As IEnumerable(Of String)
             If _objects Is Nothing Then _objects = Query("select name, type, object_name(parent_object_id) as parent from sys.objects")
             Return From row In _objects.Rows.Cast(Of DataRow)
-                   Where types.Split(","c).Contains(row("type").ToString.Trim) AndAlso String.Equals(row("parent").ToString, parentName, StringComparison.OrdinalIgnoreCase)
+                   Where types.Contains(row("type").ToString.Trim) AndAlso String.Equals(row("parent").ToString, parentName, StringComparison.OrdinalIgnoreCase)
                    Select CStr(row("name"))
         End Function
 
         Friend Function Texts(ByVal kind As String, ByVal parentName As String, ParamArray types() As String) As SmoCollection(Of TextObject)
-            Return New SmoCollection(Of TextObject)(Function() From n In Named(String.Join(",", types), parentName) Select New TextObject(Me, kind, n))
+            Return New SmoCollection(Of TextObject)(Function() From n In Named(parentName, types) Select New TextObject(Me, kind, n))
         End Function
 
         Friend Overrides Function Script(ByVal options As ScriptingOptions) As List(Of String)

@@ -65,8 +65,8 @@ Public Class FormVerifyDatabase
     End Sub
 
     ''' <summary>
-    ''' Scripts one source object by its sys.objects type code. An unknown code yields a single
-    ''' empty batch.
+    ''' Scripts one source object by its sys.objects type code. An unknown code, like a failed
+    ''' Script call, yields Nothing.
     ''' </summary>
     Private Function LoadObjectScript(ByVal objname As String, ByVal objtype As String, ByVal objadd As String) As String()
         Dim result() As String = Nothing
@@ -90,10 +90,13 @@ Public Class FormVerifyDatabase
             ' The script is cut into batches at each newline followed by GO, using a form feed as
             ' a temporary separator. For example, "CREATE TABLE t ...\nGO\nCREATE INDEX i ..."
             ' gives two entries, the second still starting with a newline. If a Script call
-            ' throws, Nothing is returned.
+            ' fails, giving an empty script with the reason in wsSource.Error, that reason is
+            ' shown and Nothing is returned.
+            If scrpt.Length = 0 Then Throw New Exception(wsSource.Error)
             result = scrpt.Replace(Chr(10) & "GO", vbFormFeed).Split(New Char() {vbFormFeed})
 
         Catch ex As Exception
+            MessageBox.Show(ex.Message, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         End Try
         Return result
 
@@ -101,7 +104,8 @@ Public Class FormVerifyDatabase
 
 
     ''' <summary>
-    ''' Returns False as soon as either server cannot be queried, leaving the list partly filled.
+    ''' Returns False when either database is not selected, or as soon as either server cannot be
+    ''' queried, leaving the list partly filled.
     ''' Returns True once every object has been compared. The whole scan runs on the UI thread.
     ''' </summary>
     Private Function CompareDatabases() As Boolean
@@ -141,13 +145,19 @@ Public Class FormVerifyDatabase
 
         Me.ListViewTables.Items.Clear()
         Me.ButtonUpdateDB.Enabled = False
+        Me.ButtonDBPreview.Enabled = False
+
+        ' A database must be selected in both combos before the settings are copied.
+        If Me.srcDatabases.SelectedItem Is Nothing OrElse Me.trgDatabase.SelectedItem Is Nothing Then
+            MessageBox.Show("Please select a source and a target database.", Application.ProductName, _
+                            MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            Return False
+        End If
 
         ' Settings are copied into wsSource and wsTarget here and kept for the later update.
         wsSource.Server = Me.srcServer.Text
         wsSource.uid = Me.srcLogin.Text
         wsSource.pwd = Me.srcPWD.Text
-        ' A database must be selected in both combos; otherwise SelectedItem is Nothing and this
-        ' line throws.
         wsSource.database = Me.srcDatabases.SelectedItem.ToString()
 
         wsTarget.Server = Me.trgServer.Text
@@ -161,6 +171,7 @@ Public Class FormVerifyDatabase
         Try
             Me.UpdateStatus("Retrieving list of tables from source...")
             dsSourceObjects = wsSource.ExecuteQuery(strSQL)
+            If dsSourceObjects Is Nothing Then Throw New Exception(wsSource.Error)
         Catch ex As Exception
             Me.UpdateStatus(ex.Message)
             MessageBox.Show(ex.Message, Application.ProductName, _
@@ -171,6 +182,7 @@ Public Class FormVerifyDatabase
         Try
             Me.UpdateStatus("Retrieving list of tables from target...")
             dsTargetObjects = wsTarget.ExecuteQuery(strSQL)
+            If dsTargetObjects Is Nothing Then Throw New Exception(wsTarget.Error)
         Catch ex As Exception
             Me.UpdateStatus(ex.Message)
             MessageBox.Show(ex.Message, Application.ProductName, _
@@ -459,10 +471,10 @@ Public Class FormVerifyDatabase
                                     End Select
                                     strTypeGenericScript(0) += vbCrLf
 
-                                    ' When no dbo. qualifier is found after CREATE, every
-                                    ' case-sensitive occurrence of the name in the source text is
+                                    ' When no dbo. qualifier is found after CREATE in the source
+                                    ' text, every case-sensitive occurrence of the name in it is
                                     ' replaced by dbo.[name]. Otherwise the text is kept as it is.
-                                    If strArrayTarget.ToString.ToUpper.IndexOf("DBO.", strArraySource.ToString.ToUpper.IndexOf("CREATE")) < 0 AndAlso strArraySource.ToString.ToUpper.IndexOf("[DBO].", strArraySource.ToString.ToUpper.IndexOf("CREATE")) < 0 Then
+                                    If strArraySource.ToString.ToUpper.IndexOf("DBO.", strArraySource.ToString.ToUpper.IndexOf("CREATE")) < 0 AndAlso strArraySource.ToString.ToUpper.IndexOf("[DBO].", strArraySource.ToString.ToUpper.IndexOf("CREATE")) < 0 Then
                                         strTypeGenericScript(1) = strArraySource.ToString.Replace(li.Text, String.Format("dbo.[{0}]", li.Text))
                                     Else
                                         strTypeGenericScript(1) = strArraySource.ToString
@@ -692,7 +704,15 @@ Public Class FormVerifyDatabase
     End Sub
 
     Private Sub ButtonRescan_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonRescan.Click
-        CompareDatabases()
+        ' As in the update, DoEvents in the scan would otherwise let these clicks re-enter it.
+        Me.ButtonExit.Enabled = False
+        Me.ButtonRescan.Enabled = False
+        Try
+            CompareDatabases()
+        Finally
+            Me.ButtonRescan.Enabled = True
+            Me.ButtonExit.Enabled = True
+        End Try
     End Sub
 
     Private Sub srcDatabases_Enter(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles srcDatabases.Enter

@@ -61,6 +61,9 @@ Public Class WizardTests
 
     <Fact>
     Public Sub ScanReportsEachDifference()
+        Dim unchosen = OpenWizard(choose:=False)
+        Assert.Equal({"Please select a source and a target database."}, Dialogs(AddressOf unchosen.ButtonRescan.PerformClick))
+        unchosen.Close()
         Dim form = OpenWizard()
         Assert.Equal({"Database structures are different!"}, Dialogs(AddressOf form.ButtonRescan.PerformClick))
         Dim found = Results(form)
@@ -78,6 +81,9 @@ Public Class WizardTests
         Assert.Equal("Orders", found("OrdersDate").SubItems(3).Text)
         Assert.Equal("Database structures are different...", form.LabelStatus.Text)
         Assert.True(form.ButtonDBPreview.Enabled AndAlso form.ButtonUpdateDB.Enabled)
+        ' A server that can't be queried shows its message.
+        form.trgPwd.Text = "wrong"
+        Assert.Contains("Login failed for user 'sa'.", Dialogs(AddressOf form.ButtonRescan.PerformClick).Single)
         form.Close()
     End Sub
 
@@ -99,6 +105,12 @@ Public Class WizardTests
     <Fact>
     Public Sub UpdateMakesTheTargetMatch()
         Dim form = OpenWizard()
+        ' The source names the owner without brackets and the target not at all: the source's text
+        ' is run as it is.
+        Dim source = Operations("Source"), target = Operations("Target")
+        Assert.True(source.ExecuteScalar("DROP PROCEDURE [dbo].[GetCustomers]") AndAlso target.ExecuteScalar("DROP PROCEDURE [dbo].[GetCustomers]"))
+        Assert.True(source.ExecuteScalar("CREATE PROCEDURE dbo.GetCustomers AS SELECT [Name] FROM Customers"))
+        Assert.True(target.ExecuteScalar("CREATE PROCEDURE GetCustomers AS SELECT [CustomerId] FROM Customers"))
         Dialogs(AddressOf form.ButtonRescan.PerformClick)
         Assert.Empty(Dialogs(AddressOf form.ButtonUpdateDB.PerformClick))
         Assert.Equal("Database has been updated", form.LabelStatus.Text)

@@ -58,7 +58,6 @@ Public Class DataBaseOperations
 
     Private Function GenerateScript(ByVal objname As String, ByVal objtype As DBObjectTypes, ByVal objadd As String) As String
         Dim builder As New StringBuilder()
-        Dim connetionString As String = GetSelectConnectionString()
         Dim srvr As [Server] = Nothing
         Dim conct As Microsoft.SqlServer.Management.Common.ServerConnection = Nothing
         _error = ""
@@ -72,7 +71,7 @@ Public Class DataBaseOperations
         Try
             'connect to  the local, default instance of SQL Server.  
             srvr = New [Server](conct)
-            Dim urns(1) As Urn
+            Dim urns(0) As Urn
             Dim scrptr As New [Scripter](srvr)
             scrptr.Options.DriAll = True
             scrptr.Options.DriIncludeSystemNames = True
@@ -89,7 +88,6 @@ Public Class DataBaseOperations
             Dim db As Smo.Database = srvr.Databases(_db)
 
             ' Exactly one URN is scripted per call.
-            ReDim urns(0)
             Select Case objtype
                 Case DBObjectTypes.SQLDefaults
                     urns(0) = db.Defaults(objname).Urn
@@ -139,12 +137,12 @@ Public Class DataBaseOperations
                 ' batch is followed by GO, which client tools understand but the server itself
                 ' does not.
                 If str.ToUpper.StartsWith("USE ") = False Then
-                    builder.AppendLine(str.ToString)
+                    builder.AppendLine(str)
                     builder.AppendLine("GO")
                 End If
             Next
         Catch ex As Exception
-            _error = ex.Message.ToString
+            _error = ex.Message
             If conct.IsOpen Then
                 conct.Disconnect()
             End If
@@ -154,15 +152,15 @@ Public Class DataBaseOperations
 
 
     Private Function ReturnValueNoTran(ByVal sak As String, ByVal conString As String, ByVal sql As String) As String
-        Dim dltrt As DataSet
+        Dim ds As DataSet
         Dim rtrnval As String = ""
         _error = ""
-        dltrt = ExecuteSQLDS(conString, sql)
-        If Not dltrt Is Nothing Then
+        ds = ExecuteSQLDS(conString, sql)
+        If Not ds Is Nothing Then
             ' Yields the first column of the first row, or "" when there are no rows or the query
             ' failed.
-            If dltrt.Tables(0).Rows.Count > 0 Then
-                rtrnval = dltrt.Tables(0).Rows(0)(0).ToString
+            If ds.Tables(0).Rows.Count > 0 Then
+                rtrnval = ds.Tables(0).Rows(0)(0).ToString
             End If
         End If
         Return rtrnval
@@ -180,7 +178,6 @@ Public Class DataBaseOperations
             Return Nothing
         End If
 
-        Dim start_time As Date = Now
         Dim ds As DataSet = New DataSet
         Dim myConnection As New SqlConnection(conString)
         Dim cmd As New SqlCommand(sql, myConnection)
@@ -206,13 +203,12 @@ Public Class DataBaseOperations
             Return False
         End If
 
-        Dim start_time As Date = Now
         Dim myConnection As New SqlConnection(conString)
         Dim cmd As SqlCommand
         Try
             myConnection.Open()
         Catch e As SqlException
-            _error = e.Message.ToString
+            _error = e.Message
             Return False
         End Try
         cmd = New SqlCommand(sql, myConnection)
@@ -231,7 +227,7 @@ Public Class DataBaseOperations
             End If
             Return True
         Catch ex As SqlException
-            _error = ex.Message.ToString
+            _error = ex.Message
             ' A failing rollback is ignored so that Error keeps the message of the statement that
             ' failed.
             Try
@@ -253,7 +249,6 @@ Public Class DataBaseOperations
             Return False
         End If
 
-        Dim start_time As Date = Now
         Dim myConnection As New SqlConnection(conString)
         Dim cmd As SqlCommand
         Try

@@ -559,7 +559,7 @@ Public Class FormVerifyDatabase
                         ' statement runs as its own batch.
                         Dim ScriptAry As String() = li.Tag.ToString.Replace(Chr(10) & "GO", ";").Split(New Char() {";"c})
                         For Each strSQL As String In ScriptAry
-                            If strSQL.ToString.Trim.Length > 0 Then
+                            If strSQL.Trim.Length > 0 Then
                                 ' A False result counts as failure, and the reason is read from
                                 ' wsTarget.Error.
                                 Try
@@ -586,7 +586,7 @@ Public Class FormVerifyDatabase
                             If Not strSQL Is Nothing AndAlso strSQL.Trim.Length > 2 Then
                                 Try
                                     'This creates a new object
-                                    If Not wsTarget.ExecuteScalar(strSQL.ToString.Replace(Chr(10) & "GO", ";")) Then
+                                    If Not wsTarget.ExecuteScalar(strSQL.Replace(Chr(10) & "GO", ";")) Then
                                         ObjectSuccessful = False
                                         li.StateImageIndex = 3
                                         HasErrors = True
@@ -672,7 +672,6 @@ Public Class FormVerifyDatabase
                         ' every object ends with one more.
                         sb.Append(li.Tag)
                     Else
-                        Dim OK As Boolean = True
                         For Each strSQL As String In li.Tag
                             If Not strSQL Is Nothing AndAlso strSQL.Trim.Length > 2 Then
                                 sb.Append(strSQL)

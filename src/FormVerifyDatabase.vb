@@ -93,7 +93,7 @@ Public Class FormVerifyDatabase
             ' fails, giving an empty script with the reason in wsSource.Error, that reason is
             ' shown and Nothing is returned.
             If scrpt.Length = 0 Then Throw New Exception(wsSource.Error)
-            result = scrpt.Replace(Chr(10) & "GO", vbFormFeed).Split(New Char() {vbFormFeed})
+            result = scrpt.Replace(vbLf & "GO", vbFormFeed).Split(New Char() {vbFormFeed})
 
         Catch ex As Exception
             MessageBox.Show(ex.Message, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
@@ -425,25 +425,25 @@ Public Class FormVerifyDatabase
                             ' joined after removing a leading line feed before CREATE, turning
                             ' CRLF into LF and tabs into three spaces.
                             For Each sdr1 As DataRow In dsSourceObjects.Tables(0).Rows
-                                If (sdr1(0).ToString.StartsWith(Chr(10) & "CREATE ")) Then
-                                    strArraySource.Append(sdr1(0).ToString.Replace(Chr(10) & "CREATE ", "CREATE ").Replace(vbCrLf, Chr(10)).Replace(vbTab, "   "))
+                                If (sdr1(0).ToString.StartsWith(vbLf & "CREATE ")) Then
+                                    strArraySource.Append(sdr1(0).ToString.Replace(vbLf & "CREATE ", "CREATE ").Replace(vbCrLf, vbLf).Replace(vbTab, "   "))
                                 Else
-                                    strArraySource.Append(sdr1(0).ToString.Replace(vbCrLf, Chr(10)).Replace(vbTab, "   "))
+                                    strArraySource.Append(sdr1(0).ToString.Replace(vbCrLf, vbLf).Replace(vbTab, "   "))
                                 End If
                             Next
 
                             If Not dsTargetObjects Is Nothing Then
                                 For Each sdr1 As DataRow In dsTargetObjects.Tables(0).Rows
-                                    If (sdr1(0).ToString.StartsWith(Chr(10) & "CREATE ")) Then
-                                        strArrayTarget.Append(sdr1(0).ToString.Replace(Chr(10) & "CREATE ", "CREATE ").Replace(vbCrLf, Chr(10)).Replace(vbTab, "   "))
+                                    If (sdr1(0).ToString.StartsWith(vbLf & "CREATE ")) Then
+                                        strArrayTarget.Append(sdr1(0).ToString.Replace(vbLf & "CREATE ", "CREATE ").Replace(vbCrLf, vbLf).Replace(vbTab, "   "))
                                     Else
-                                        strArrayTarget.Append(sdr1(0).ToString.Replace(vbCrLf, Chr(10)).Replace(vbTab, "   "))
+                                        strArrayTarget.Append(sdr1(0).ToString.Replace(vbCrLf, vbLf).Replace(vbTab, "   "))
                                     End If
                                 Next
                                 ' The comparison ignores case, line-break style and tabs. For
                                 ' example, "create proc p\r\n\tas" and "CREATE PROC p\n   AS" both
                                 ' become "CREATE PROC P    AS" before BeTrim.
-                                If sqlCompare.BeTrim(strArraySource.ToString.ToUpper.Replace(Chr(10), " ").Replace(Chr(13), " ")).Trim.Equals(sqlCompare.BeTrim(strArrayTarget.ToString.ToUpper.Replace(Chr(10), " ").Replace(Chr(13), " ")).Trim) Then
+                                If sqlCompare.BeTrim(strArraySource.ToString.ToUpper.Replace(vbLf, " ").Replace(vbCr, " ")).Trim.Equals(sqlCompare.BeTrim(strArrayTarget.ToString.ToUpper.Replace(vbLf, " ").Replace(vbCr, " ")).Trim) Then
                                     li.StateImageIndex = 2
                                 Else
                                     li.SubItems(1).Text = "Different scripts"
@@ -557,14 +557,14 @@ Public Class FormVerifyDatabase
                         li.SubItems(1).Text = ""
                         ' String Tags are split on every ";" as well as on newline-GO, so each
                         ' statement runs as its own batch.
-                        Dim ScriptAry As String() = li.Tag.ToString.Replace(Chr(10) & "GO", ";").Split(New Char() {";"c})
+                        Dim ScriptAry As String() = li.Tag.ToString.Replace(vbLf & "GO", ";").Split(New Char() {";"c})
                         For Each strSQL As String In ScriptAry
                             If strSQL.Trim.Length > 0 Then
                                 ' A False result counts as failure, and the reason is read from
                                 ' wsTarget.Error.
                                 Try
                                     'This creates a new object
-                                    If Not wsTarget.ExecuteScalar(strSQL.Replace(Chr(10) & "GO", ";")) Then
+                                    If Not wsTarget.ExecuteScalar(strSQL.Replace(vbLf & "GO", ";")) Then
                                         ObjectSuccessful = False
                                         li.StateImageIndex = 3
                                         li.SubItems(1).Text += " " & wsTarget.Error
@@ -586,7 +586,7 @@ Public Class FormVerifyDatabase
                             If Not strSQL Is Nothing AndAlso strSQL.Trim.Length > 2 Then
                                 Try
                                     'This creates a new object
-                                    If Not wsTarget.ExecuteScalar(strSQL.Replace(Chr(10) & "GO", ";")) Then
+                                    If Not wsTarget.ExecuteScalar(strSQL.Replace(vbLf & "GO", ";")) Then
                                         ObjectSuccessful = False
                                         li.StateImageIndex = 3
                                         HasErrors = True
@@ -675,11 +675,11 @@ Public Class FormVerifyDatabase
                         For Each strSQL As String In li.Tag
                             If Not strSQL Is Nothing AndAlso strSQL.Trim.Length > 2 Then
                                 sb.Append(strSQL)
-                                sb.AppendFormat("{0}GO{0}", Chr(10))
+                                sb.AppendFormat("{0}GO{0}", vbLf)
                             End If
                         Next
                     End If
-                    sb.AppendFormat("{0}GO{0}", Chr(10))
+                    sb.AppendFormat("{0}GO{0}", vbLf)
                     li.StateImageIndex = 3
                 End If
             End If
